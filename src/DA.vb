@@ -132,6 +132,7 @@ Public Class DA
         BuildControllers(Data)
         BuildViews(Data)
         BuildDBContext(Data)
+        BuildMasterDBContext()
     End Sub
     Private Sub BuildViews(ByVal TableData As DataTable)
         BuildIndexView(TableData)
