@@ -1,6 +1,8 @@
 Imports System.Data.SqlClient
+Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports Xunit
 
 ' Starts the SQL Server stand-in from stubs/ on a free loopback port, with a database of its own.
 Public Class StandIn
