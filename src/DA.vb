@@ -85,16 +85,19 @@ Public Class DA
     Public Function GetTableSchema(ByVal Query As String) As DataTable
         Dim sqlConnection As SqlConnection = New SqlConnection(GetConnString())
         sqlConnection.Open()
-        Dim sqlQuery As SqlCommand = New SqlCommand(Query, sqlConnection)
-        ' KeyInfo makes the schema table fill IsKey, BaseTableName and BaseColumnName. Every
-        ' builder relies on these through Select("IsKey = 1") and Rows(0).Item("BaseTableName").
-        Dim myDataReader As SqlDataReader = sqlQuery.ExecuteReader(CommandBehavior.KeyInfo)
-        Dim Data As DataTable = New DataTable()
-        ' The schema table has one row per result column, not per data row. GetSchemaTable returns
-        ' its own DataTable, so it stays usable after the connection is disposed below.
-        Data = myDataReader.GetSchemaTable()
-        sqlConnection.Dispose()
-        Return Data
+        Try
+            Dim sqlQuery As SqlCommand = New SqlCommand(Query, sqlConnection)
+            ' KeyInfo makes the schema table fill IsKey, BaseTableName and BaseColumnName. Every
+            ' builder relies on these through Select("IsKey = 1") and Rows(0).Item("BaseTableName").
+            Dim myDataReader As SqlDataReader = sqlQuery.ExecuteReader(CommandBehavior.KeyInfo)
+            Dim Data As DataTable = New DataTable()
+            ' The schema table has one row per result column, not per data row. GetSchemaTable returns
+            ' its own DataTable, so it stays usable after the connection is disposed below.
+            Data = myDataReader.GetSchemaTable()
+            Return Data
+        Finally
+            sqlConnection.Dispose()
+        End Try
     End Function
 
     Private Function GetConnString() As String
@@ -185,7 +188,7 @@ Public Class DA
         str.AppendLine("            ViewBag.PageCount = pages;")
         str.AppendLine("")
         str.AppendLine("            var queryResultPage = db." + TableName)
-        str.AppendLine("              .OrderBy(" + TableName + " => " + TableName + ".ID)")
+        str.AppendLine("              .OrderBy(" + TableName + " => " + TableName + "." + pkey + ")")
         ' Pages are 1-based. For example, page 3 skips 5 × 2 = 10 rows and takes the next 5.
         str.AppendLine("              .Skip(numberOfObjectsPerPage * Convert.ToInt32(pageNumber - 1))")
         str.AppendLine("              .Take(numberOfObjectsPerPage);")
@@ -219,7 +222,7 @@ Public Class DA
         str.AppendLine("            {")
         str.AppendLine("                return new StatusCodeResult(404);")
         str.AppendLine("            }")
-        str.AppendLine("            " + TableName + " " + tblName + " = db." + TableName + ".Single(b => b." + pkey + " == " + pkey + ");")
+        str.AppendLine("            " + TableName + " " + tblName + " = db." + TableName + ".SingleOrDefault(b => b." + pkey + " == " + pkey + ");")
         str.AppendLine("            if (" + tblName + " == null)")
         str.AppendLine("            {")
         str.AppendLine("                return NotFound();")
@@ -250,7 +253,7 @@ Public Class DA
         str.AppendLine("            {")
         str.AppendLine("                return new StatusCodeResult(404);")
         str.AppendLine("            }")
-        str.AppendLine("            " + TableName + " " + tblName + " = db." + TableName + ".Single(b => b." + pkey + " == " + pkey + ");")
+        str.AppendLine("            " + TableName + " " + tblName + " = db." + TableName + ".SingleOrDefault(b => b." + pkey + " == " + pkey + ");")
         str.AppendLine("            if (" + tblName + " == null)")
         str.AppendLine("            {")
         str.AppendLine("                return NotFound();")
@@ -261,22 +264,24 @@ Public Class DA
         str.AppendLine("")
         ' pageNumber is passed through so that, after a delete, the redirect can return to the
         ' page the user came from.
+        str.AppendLine("        [HttpPost]")
+        str.AppendLine("        [ValidateAntiForgeryToken]")
         str.AppendLine("        public IActionResult Delete(int? " + pkey + ", int? pageNumber)")
         str.AppendLine("        {")
         str.AppendLine("            if (" + pkey + " == null)")
         str.AppendLine("            {")
         str.AppendLine("                return new StatusCodeResult(404);")
         str.AppendLine("            }")
-        str.AppendLine("            " + TableName + " " + tblName + " = db." + TableName + ".Single(b => b." + pkey + " == " + pkey + ");")
-        str.AppendLine("            db." + TableName + ".Remove(" + tblName + ");")
-        str.AppendLine("            db.SaveChanges();")
+        str.AppendLine("            " + TableName + " " + tblName + " = db." + TableName + ".SingleOrDefault(b => b." + pkey + " == " + pkey + ");")
         str.AppendLine("            if (" + tblName + " == null)")
         str.AppendLine("            {")
         str.AppendLine("                return NotFound();")
         str.AppendLine("            }")
+        str.AppendLine("            db." + TableName + ".Remove(" + tblName + ");")
+        str.AppendLine("            db.SaveChanges();")
         str.AppendLine("            if (pageNumber != null)")
         str.AppendLine("            { ")
-        str.AppendLine("            return RedirectToAction(""Index?pageNumber="" + pageNumber);")
+        str.AppendLine("            return RedirectToAction(""Index"", new { pageNumber });")
         str.AppendLine("            }")
         str.AppendLine("            return RedirectToAction(""Index"");")
         str.AppendLine("        }")
@@ -306,7 +311,7 @@ Public Class DA
         Dim Row As DataRow = TableData.Select("IsKey = 1")(0)
         ' The key is always written as int, whatever its SQL type. This matches the int? key
         ' parameters of the generated Edit, Details and Delete actions.
-        If Row IsNot Nothing Then str.AppendLine("        public int " & Row("BaseColumnName") & " { get; set; }")
+        If Row IsNot Nothing Then str.AppendLine("        public int " & camelBack(Row("BaseColumnName")) & " { get; set; }")
 
         ' Non-key columns become nullable types so database NULLs can be held. Any DataType not
         ' listed falls through to object.
@@ -315,17 +320,17 @@ Public Class DA
 
             Select Case datatype
                 Case "System.String"
-                    str.AppendLine("        public string " & Row("BaseColumnName") & " { get; set; }")
+                    str.AppendLine("        public string " & camelBack(Row("BaseColumnName")) & " { get; set; }")
                 Case "System.DateTime"
-                    str.AppendLine("        public DateTime? " & Row("BaseColumnName") & " { get; set; }")
+                    str.AppendLine("        public DateTime? " & camelBack(Row("BaseColumnName")) & " { get; set; }")
                 Case "System.Int32"
-                    str.AppendLine("        public int? " & Row("BaseColumnName") & " { get; set; }")
+                    str.AppendLine("        public int? " & camelBack(Row("BaseColumnName")) & " { get; set; }")
                 Case "System.Decimal"
-                    str.AppendLine("        public decimal? " & Row("BaseColumnName") & " { get; set; }")
+                    str.AppendLine("        public decimal? " & camelBack(Row("BaseColumnName")) & " { get; set; }")
                 Case "System.Boolean"
-                    str.AppendLine("        public Boolean? " & Row("BaseColumnName") & " { get; set; }")
+                    str.AppendLine("        public Boolean? " & camelBack(Row("BaseColumnName")) & " { get; set; }")
                 Case Else
-                    str.AppendLine("        public object " & Row("BaseColumnName") & " { get; set; }")
+                    str.AppendLine("        public object " & camelBack(Row("BaseColumnName")) & " { get; set; }")
             End Select
         Next
         str.AppendLine("")
@@ -350,6 +355,13 @@ Public Class DA
         str.AppendLine("        //    options.UseSqlServer(@""Server=<ServerName>;Database=<DatabaseName>;Trusted_Connection=True;"");")
         str.AppendLine("        //}")
         str.AppendLine("")
+        str.AppendLine("        protected override void OnModelCreating(ModelBuilder modelBuilder)")
+        str.AppendLine("        {")
+        For Each TableName In listToContext
+            str.AppendLine("            OnModelCreating" + TableName + "(modelBuilder);")
+        Next
+        str.AppendLine("        }")
+        str.AppendLine("")
         str.AppendLine("    }")
         str.AppendLine("}")
         If Directory.Exists(_outputFolder + "Models") = False Then Directory.CreateDirectory(_outputFolder + "Models")
@@ -372,7 +384,8 @@ Public Class DA
         str.AppendLine("    public partial class " + AppName + "DBContext : DbContext")
         str.AppendLine("    {")
         str.AppendLine("")
-        str.AppendLine("        protected override void OnModelCreating(ModelBuilder modelBuilder)")
+        If Not listToContext.Contains(TableName) Then listToContext.Add(TableName)
+        str.AppendLine("        private void OnModelCreating" + TableName + "(ModelBuilder modelBuilder)")
         str.AppendLine("        {")
         str.AppendLine("            modelBuilder.Entity<" + TableName + ">(entity =>")
         str.AppendLine("            {")
@@ -383,11 +396,12 @@ Public Class DA
         If Row IsNot Nothing Then
             str.AppendLine("                //Primary Key")
             str.AppendLine("				entity.HasKey(e => e." & camelBack(Row("BaseColumnName")) & ");")
-            str.AppendLine("                    .HasColumnName(""" & Row.Item("BaseColumnName") & """)")
+            str.AppendLine("				entity.Property(e => e." & camelBack(Row("BaseColumnName")) & ").HasColumnName(""" & Row.Item("BaseColumnName") & """);")
         End If
 
         For Each Row In TableData.Select("IsKey = 0")
             str.AppendLine("                entity.Property(e => e." & camelBack(Row("BaseColumnName")) & ")")
+            str.Append("                    .HasColumnName(""" & Row("BaseColumnName") & """)")
             Dim datatype As String = Row("DataType").ToString()
             Select Case datatype
                 Case "System.String"
@@ -400,22 +414,21 @@ Public Class DA
                     str.AppendLine("")
                     str.AppendLine("                    .HasColumnType(""decimal"");")
                 Case Else
+                    str.AppendLine(";")
             End Select
         Next
         str.AppendLine("            });")
         str.AppendLine("")
         str.AppendLine("        }")
         str.AppendLine("")
-        ' camelBack is applied to a name that is already converted, so the result is the
-        ' lowercased-tail form described at camelBack.
-        str.AppendLine("        public virtual DbSet<" + camelBack(TableName) + "> " + camelBack(TableName) + " { get; set; }")
+        str.AppendLine("        public virtual DbSet<" + TableName + "> " + TableName + " { get; set; }")
         str.AppendLine("")
         str.AppendLine("    }")
         str.AppendLine("}")
         If Directory.Exists(_outputFolder + "Models") = False Then Directory.CreateDirectory(_outputFolder + "Models")
         ' Each table gets its own context file, named from the table. The file name differs from
         ' the AppName-based name used by BuildMasterDBContext, so neither overwrites the other.
-        Dim Model As TextWriter = New StreamWriter(_outputFolder + "Models\" & camelBack(TableName) + "Context.cs")
+        Dim Model As TextWriter = New StreamWriter(_outputFolder + "Models\" & TableName + "Context.cs")
         Model.Write(str.ToString())
         Model.Close()
     End Sub
@@ -423,9 +436,7 @@ Public Class DA
     Private Sub BuildIndexView(ByVal TableData As DataTable)
         Dim str As StringBuilder = New StringBuilder()
         Dim TableName = camelBack(TableData.Rows(0).Item("BaseTableName").ToString())
-        ' Uses the column name exactly as returned, not passed through camelBack. This matches the
-        ' property name written by BuildModels, which also uses the raw name.
-        Dim pkey As String = TableData.Select("IsKey = 1")(0).Item("BaseColumnName")
+        Dim pkey As String = camelBack(TableData.Select("IsKey = 1")(0).Item("BaseColumnName"))
 
         str.AppendLine("@model IEnumerable<" + AppName + ".Models." + TableName + ">")
         str.AppendLine("")
@@ -463,7 +474,7 @@ Public Class DA
 
         For Each Row In TableData.Select("IsKey = 0")
             str.AppendLine("            <td>")
-            str.AppendLine("                @Html.DisplayFor(modelItem => item." & Row("BaseColumnName").ToString() & ")")
+            str.AppendLine("                @Html.DisplayFor(modelItem => item." & camelBack(Row("BaseColumnName").ToString()) & ")")
             str.AppendLine("            </td>")
         Next
 
@@ -471,7 +482,7 @@ Public Class DA
         str.AppendLine("                <p>")
         str.AppendLine("                    @Html.ActionLink(""Edit"", ""Edit"", new { " + pkey + " = item." + pkey + " }) |")
         str.AppendLine("                    @Html.ActionLink(""Details"", ""Details"", new { " + pkey + " = item." + pkey + " }) |")
-        str.AppendLine("                    @Html.ActionLink(""Delete"", ""Delete"", new { " + pkey + " = item." + pkey + " })")
+        str.AppendLine("                    <form asp-action=""Delete"" asp-route-" + pkey + "=""@item." + pkey + """ method=""post"" style=""display:inline""><input type=""submit"" value=""Delete"" class=""btn btn-link"" /></form>")
         str.AppendLine("                </p>")
         str.AppendLine("            </td>")
         str.AppendLine("        </tr>")
@@ -481,12 +492,14 @@ Public Class DA
         ' Writes page links in a window of five pages on each side of the current page. Page 1 is
         ' always written just above, so a start at or below zero jumps to 2. When the window's
         ' upper end is reached, pg jumps to PageCount so the last page is linked. Once pg reaches
-        ' PageCount, it is pushed past the loop bound to stop. For example, with PageNumber 1 and
-        ' PageCount 3, pg starts at -4, becomes 2, then 3, then 7, giving the links 1, 2 and 3.
+        ' PageCount, it is pushed past the loop bound to stop; a pg past PageCount, such as the 2
+        ' of a single page, stops it at once. For example, with PageNumber 1 and PageCount 3, pg
+        ' starts at -4, becomes 2, then 3, then 7, giving the links 1, 2 and 3.
         str.AppendLine("@for (var pg = (ViewBag.PageNumber - 5); pg <= (ViewBag.PageNumber + 5); pg++)")
         str.AppendLine("{")
         str.AppendLine("    if (pg <= 0) { pg = 2; }")
         str.AppendLine("    if (pg >= (ViewBag.PageNumber + 5)) { pg = ViewBag.PageCount; }")
+        str.AppendLine("    if (pg > ViewBag.PageCount) { break; }")
         str.AppendLine("    if (pg == ViewBag.PageNumber)")
         str.AppendLine("    {")
         str.AppendLine("        @ViewBag.PageNumber")
@@ -526,7 +539,7 @@ Public Class DA
         str.AppendLine("		<div class=""form-group"">")
         ' The hidden key field is what gives the posted Edit model its key. Without it, the
         ' Modified update above has no row to target.
-        str.AppendLine("			<input hidden asp-for=""" & camelBack(pkey) & """ />")
+        str.AppendLine("			<input hidden asp-for=""" & pkey & """ />")
         For Each Row In TableData.Select("IsKey = 0")
             str.AppendLine("			<label asp-for=""" & camelBack(Row("BaseColumnName").ToString()) & """ class=""col-md-2 control-label""></label>")
             str.AppendLine("			<div class=""col-md-10"">")

@@ -13,7 +13,7 @@ Public Class StandIn
     Public Sub New()
         Dim data = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
         File.WriteAllText(Path.Combine(data, "Shop.sql"),
-            "CREATE TABLE SOS_CT (ID int PRIMARY KEY, Name nvarchar(50), Opened datetime, Qty int, Amount decimal(10,2), Active bit, Rate float);" &
+            "CREATE TABLE SOS_CT (CT_ID int PRIMARY KEY, Name nvarchar(50), OPENED_ON datetime, Qty int, Amount decimal(10,2), Active bit, Rate float);" &
             "CREATE TABLE SOS_CR (ID int PRIMARY KEY, CT_ID int, Note varchar(20));" &
             "CREATE TABLE NO_KEY (Entry nvarchar(20));")
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
@@ -56,8 +56,8 @@ Public Class DATests
 
     <Fact>
     Public Sub GetTableSchema_ReportsBaseTableColumnKeyAndType()
-        Dim schema = StandIn.NewDA().GetTableSchema("SELECT ID, Name, Amount FROM SOS_CT")
-        Assert.Equal({"SOS_CT|ID|True|System.Int32", "SOS_CT|Name|False|System.String", "SOS_CT|Amount|False|System.Decimal"},
+        Dim schema = StandIn.NewDA().GetTableSchema("SELECT CT_ID, Name, Amount FROM SOS_CT")
+        Assert.Equal({"SOS_CT|CT_ID|True|System.Int32", "SOS_CT|Name|False|System.String", "SOS_CT|Amount|False|System.Decimal"},
                      schema.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r("BaseTableName"), r("BaseColumnName"), r("IsKey"), r("DataType"))))
     End Sub
 
@@ -66,15 +66,31 @@ Public Class DATests
         Dim builder = StandIn.NewDA()
         builder.AppName = "Shop"
         builder.BuildDA("SOS_CT", DA.DataAdapterType.Table)
+        builder.BuildDA("SOS_CR", DA.DataAdapterType.Table)
         Dim model = Output(builder, "Models", "SosCt.cs")
-        For Each line In {"namespace Shop.Models", "public partial class SosCt", "public int ID ", "public string Name ", "public DateTime? Opened ",
+        For Each line In {"namespace Shop.Models", "public partial class SosCt", "public int CtId ", "public string Name ", "public DateTime? OpenedOn ",
                           "public int? Qty ", "public decimal? Amount ", "public Boolean? Active ", "public object Rate "}
             Assert.Contains(line, model)
         Next
-        ' camelBack is applied twice to the DbSet and the table's context file: SosCt gives Sosct.
-        Assert.Contains("public virtual DbSet<Sosct> Sosct { get; set; }", Output(builder, "Models", "SosctContext.cs"))
-        Assert.Contains("public partial class ShopDBContext : DbContext", Output(builder, "Models", "ShopContext.cs"))
-        Assert.Contains("public class SosCtController : Controller", Output(builder, "Controllers", "SosCtController.cs"))
+        ' Each property is named through camelBack and mapped to its column; each statement ends.
+        Dim context = Output(builder, "Models", "SosCtContext.cs")
+        Assert.Matches("entity\.HasKey\(e => e\.CtId\);\s*entity\.Property\(e => e\.CtId\)\.HasColumnName\(""CT_ID""\);", context)
+        Assert.Matches("entity\.Property\(e => e\.OpenedOn\)\s*\.HasColumnName\(""OPENED_ON""\)\s*\.HasColumnType", context)
+        Assert.Matches("entity\.Property\(e => e\.Qty\)\s*\.HasColumnName\(""Qty""\);", context)
+        Assert.Contains("public virtual DbSet<SosCt> SosCt { get; set; }", context)
+        ' Only the master context overrides OnModelCreating, calling each table's method.
+        Assert.DoesNotContain("override", context)
+        Dim master = Output(builder, "Models", "ShopContext.cs")
+        Assert.Contains("public partial class ShopDBContext : DbContext", master)
+        Assert.Matches("override void OnModelCreating\(ModelBuilder modelBuilder\)\s*\{\s*OnModelCreatingSosCt\(modelBuilder\);\s*OnModelCreatingSosCr\(modelBuilder\);", master)
+        Dim controller = Output(builder, "Controllers", "SosCtController.cs")
+        Assert.Contains("public class SosCtController : Controller", controller)
+        Assert.Contains(".OrderBy(SosCt => SosCt.CtId)", controller)
+        Assert.Matches("\[HttpPost\]\s*\[ValidateAntiForgeryToken\]\s*public IActionResult Delete\(int\? CtId", controller)
+        Dim index = Output(builder, "Views", "SosCt", "Index.cshtml")
+        Assert.Contains("item.OpenedOn)", index)
+        Assert.Contains("<form asp-action=""Delete"" asp-route-CtId=""@item.CtId"" method=""post""", index)
+        Assert.Contains("<input hidden asp-for=""CtId"" />", Output(builder, "Views", "SosCt", "Edit.cshtml"))
         For Each view In {"Index", "Create", "Edit", "Details"}
             Assert.Contains("Shop.Models.SosCt", Output(builder, "Views", "SosCt", view & ".cshtml"))
         Next
@@ -83,7 +99,7 @@ Public Class DATests
     <Fact>
     Public Sub BuildDA_Custom_NamesFilesAfterTheFirstColumnsTableWithOnlyTheSelectedColumns()
         Dim builder = StandIn.NewDA()
-        builder.BuildDA("SELECT r.ID, r.Note, t.Name FROM SOS_CR r JOIN SOS_CT t ON t.ID = r.CT_ID", DA.DataAdapterType.Custom)
+        builder.BuildDA("SELECT r.ID, r.Note, t.Name FROM SOS_CR r JOIN SOS_CT t ON t.CT_ID = r.CT_ID", DA.DataAdapterType.Custom)
         Dim model = Output(builder, "Models", "SosCr.cs")
         Assert.Contains("public string Note ", model)
         Assert.Contains("public string Name ", model)
