@@ -90,11 +90,9 @@ Public Class DA
             ' KeyInfo makes the schema table fill IsKey, BaseTableName and BaseColumnName. Every
             ' builder relies on these through Select("IsKey = 1") and Rows(0).Item("BaseTableName").
             Dim myDataReader As SqlDataReader = sqlQuery.ExecuteReader(CommandBehavior.KeyInfo)
-            Dim Data As DataTable = New DataTable()
             ' The schema table has one row per result column, not per data row. GetSchemaTable returns
             ' its own DataTable, so it stays usable after the connection is disposed below.
-            Data = myDataReader.GetSchemaTable()
-            Return Data
+            Return myDataReader.GetSchemaTable()
         Finally
             sqlConnection.Dispose()
         End Try
@@ -104,8 +102,7 @@ Public Class DA
         ' Builds an SQL Server login string from the four properties, inserted exactly as set.
         ' With Persist Security Info=True, the password stays readable in the connection's
         ' ConnectionString after it is opened.
-        Dim connString As String = "Data Source=" + _server + ";Initial Catalog=" + _database + ";Persist Security Info=True;User ID=" + _userid + ";Password=" + _password + ";"
-        Return connString
+        Return "Data Source=" + _server + ";Initial Catalog=" + _database + ";Persist Security Info=True;User ID=" + _userid + ";Password=" + _password + ";"
     End Function
     Private Function GetData(ByVal Query As String) As DataSet
         Dim sqlConnection As SqlConnection = New SqlConnection(GetConnString())
@@ -130,7 +127,6 @@ Public Class DA
             IsCustom = True
         End If
         Dim Data As DataTable = GetTableSchema(Query)
-        Dim str As StringBuilder = New StringBuilder()
         BuildModels(Data)
         BuildControllers(Data)
         BuildViews(Data)
@@ -521,8 +517,6 @@ Public Class DA
     Private Sub BuildEditView(ByVal TableData As DataTable)
         Dim str As StringBuilder = New StringBuilder()
         Dim TableName = camelBack(TableData.Rows(0).Item("BaseTableName").ToString())
-        Dim tblName As String
-        If Left(TableName, 1) = UCase(Left(TableName, 1)) Then tblName = LCase(TableName) Else tblName = UCase(TableName)
         Dim pkey As String = camelBack(TableData.Select("IsKey = 1")(0).Item("BaseColumnName"))
 
         str.AppendLine("@model " + AppName + ".Models." + TableName)
@@ -566,8 +560,6 @@ Public Class DA
     Private Sub BuildCreateView(ByVal TableData As DataTable)
         Dim str As StringBuilder = New StringBuilder()
         Dim TableName = camelBack(TableData.Rows(0).Item("BaseTableName").ToString())
-        Dim tblName As String
-        If Left(TableName, 1) = UCase(Left(TableName, 1)) Then tblName = LCase(TableName) Else tblName = UCase(TableName)
         str.AppendLine("@model " + AppName + ".Models." + TableName)
         str.AppendLine("")
         str.AppendLine("@{")
@@ -606,8 +598,6 @@ Public Class DA
     Private Sub BuildDetailsView(ByVal TableData As DataTable)
         Dim str As StringBuilder = New StringBuilder()
         Dim TableName = camelBack(TableData.Rows(0).Item("BaseTableName").ToString())
-        Dim tblName As String
-        If Left(TableName, 1) = UCase(Left(TableName, 1)) Then tblName = LCase(TableName) Else tblName = UCase(TableName)
 
         str.AppendLine("@model " + AppName + ".Models." + TableName)
         str.AppendLine("@{")
