@@ -508,9 +508,9 @@ Public Class DA
         str.AppendLine("}")
 
         If Directory.Exists(_outputFolder + "Views\" + TableName) = False Then Directory.CreateDirectory(_outputFolder + "Views\" + TableName)
-        Dim Controller As TextWriter = New StreamWriter(_outputFolder + "Views\" & TableName & "\Index.cshtml")
-        Controller.Write(str.ToString())
-        Controller.Close()
+        Dim View As TextWriter = New StreamWriter(_outputFolder + "Views\" & TableName & "\Index.cshtml")
+        View.Write(str.ToString())
+        View.Close()
 
         Return
     End Sub
@@ -551,9 +551,9 @@ Public Class DA
         str.AppendLine("</form>")
 
         If Directory.Exists(_outputFolder + "Views\" + TableName) = False Then Directory.CreateDirectory(_outputFolder + "Views\" + TableName)
-        Dim Controller As TextWriter = New StreamWriter(_outputFolder + "Views\" & TableName & "\Edit.cshtml")
-        Controller.Write(str.ToString())
-        Controller.Close()
+        Dim View As TextWriter = New StreamWriter(_outputFolder + "Views\" & TableName & "\Edit.cshtml")
+        View.Write(str.ToString())
+        View.Close()
 
         Return
     End Sub
@@ -589,9 +589,9 @@ Public Class DA
         str.AppendLine("</form>")
 
         If Directory.Exists(_outputFolder + "Views\" + TableName) = False Then Directory.CreateDirectory(_outputFolder + "Views\" + TableName)
-        Dim Controller As TextWriter = New StreamWriter(_outputFolder + "Views\" & TableName & "\Create.cshtml")
-        Controller.Write(str.ToString())
-        Controller.Close()
+        Dim View As TextWriter = New StreamWriter(_outputFolder + "Views\" & TableName & "\Create.cshtml")
+        View.Write(str.ToString())
+        View.Close()
 
         Return
     End Sub
@@ -619,9 +619,9 @@ Public Class DA
         str.AppendLine("    </div>")
         str.AppendLine("</form>")
         If Directory.Exists(_outputFolder + "Views\" + TableName) = False Then Directory.CreateDirectory(_outputFolder + "Views\" + TableName)
-        Dim Controller As TextWriter = New StreamWriter(_outputFolder + "Views\" & TableName & "\Details.cshtml")
-        Controller.Write(str.ToString())
-        Controller.Close()
+        Dim View As TextWriter = New StreamWriter(_outputFolder + "Views\" & TableName & "\Details.cshtml")
+        View.Write(str.ToString())
+        View.Close()
 
         Return
     End Sub
